@@ -83,6 +83,7 @@ Partial Public Class session_TruTest
                     Dim recBuffer As String = ""
                     Dim objRegEx As Regex
                     Dim eof As Boolean           ' eof when [] returned
+                    Dim blnReply As Boolean      ' a byte came after the last {FN}
                     Dim cmd As String
                     Try
                         ' A record line must start with "[n," and then hold the weight up to a
@@ -132,7 +133,9 @@ Partial Public Class session_TruTest
                             '160 ms for XS2000 and 2001 series
                             Threading.Thread.Sleep(200)
                             Application.DoEvents()
+                            blnReply = False
                             Do Until eof Or .driver.Read(bytInByte) = -1
+                                blnReply = True
 
                                 ' Bytes above 13 build the line and CR or LF ends it. Bytes 0
                                 ' to 9, 11 and 12 are dropped.
@@ -180,6 +183,8 @@ Partial Public Class session_TruTest
 
                                 End If
                             Loop
+                            ' No reply at all: the indicator is off or disconnected.
+                            If Not blnReply Then eof = True
                             ' Handles a reply that arrived without CR or LF before Read ran
                             ' out of bytes.
                             If Not (bytInByte = 10) And Not (bytInByte = 13) And Not (bytInByte = 0) Then
@@ -231,9 +236,10 @@ Partial Public Class session_TruTest
                         Loop
 
                     Catch ex As Exception
-                        ' A read or parse failure returns the device to Idle, and the rows
-                        ' stored so far are kept.
+                        ' A read or parse failure returns the device to Idle, the rows
+                        ' stored so far are kept, and the error is shown.
                         .driver.state = IDevice.eState.Idle
+                        Throw
                     End Try
 
                 End If
@@ -286,6 +292,7 @@ Partial Public Class session_TruTest
                         Dim objRegEx As New Regex("\[(?<SESSION_ID>\w+)\]", RegexOptions.Compiled)
 
                         Dim eof As Boolean ' end of file flag
+                        Dim blnReply As Boolean ' a byte came after the last {FL}
                         Dim objGroupCol As GroupCollection
                         Dim intId2 As Integer
 
@@ -313,8 +320,10 @@ Partial Public Class session_TruTest
                             .state = IDevice.eState.UnLockEid
 
                             strRec = ""
+                            blnReply = False
 
                             Do Until eof Or .Read(bytInByte) = -1
+                                blnReply = True
                                 If bytInByte > 13 Then
                                     strRec = strRec & Chr(bytInByte)
                                 ElseIf bytInByte = 10 Or bytInByte = 13 Then
@@ -351,6 +360,8 @@ Partial Public Class session_TruTest
                                     End If
                                 End If
                             Loop
+                            ' No reply at all: the indicator is off or disconnected.
+                            If Not blnReply Then eof = True
 
                             ' if the response dont't end with return or line-feed
                             If strRec <> "[]" Then
@@ -376,6 +387,7 @@ Partial Public Class session_TruTest
 
                     Catch ex As Exception
                         .state = IDevice.eState.Idle
+                        Throw
                     End Try
                 End If
 

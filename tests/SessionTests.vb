@@ -6,7 +6,8 @@ Imports Xunit
 Public Class SessionTests
 
     ''' <summary>
-    ''' The indicator stand-in behind socat, on a port of its own, holding the given records.
+    ''' The indicator stand-in behind socat, on a port of its own, holding the given records;
+    ''' with Nothing, an indicator that is switched off: the port is there, and nothing answers.
     ''' </summary>
     Private Class Indicator
         Implements IDisposable
@@ -17,10 +18,13 @@ Public Class SessionTests
         Sub New(ByVal ParamArray records() As String)
             Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
             Dim data As String = Path.Combine(folder, "data.txt")
-            File.WriteAllLines(data, records)
             port = Path.Combine(folder, "tty")
-            Dim device As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.exe")
-            socat = Process.Start("socat", "pty,raw,echo=0,link=" & port & " EXEC:""mono " & device & " " & data & """")
+            Dim program As String = "SYSTEM:""cat >/dev/null"""
+            If records IsNot Nothing Then
+                File.WriteAllLines(data, records)
+                program = "EXEC:""mono " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.exe") & " " & data & """"
+            End If
+            socat = Process.Start("socat", "pty,raw,echo=0,link=" & port & " " & program)
             Threading.SpinWait.SpinUntil(Function() File.Exists(port), 10000)
         End Sub
 
@@ -97,6 +101,18 @@ Public Class SessionTests
 
             Assert.Equal(0, count)
             Assert.Equal(New struct_SessionObj, Assert.Single(files))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnIndicatorThatIsSwitchedOffEndsTheListAndTheDownload()
+        Using device As New Indicator(Nothing)
+            Dim count As Integer = -1, stored As Integer = -1
+            Dim jobs As Task = Task.Run(Sub() stored = listed(device.port, count).getSessionRecords("1", New dalritix.dsSession))
+
+            Assert.True(jobs.Wait(10000))
+            Assert.Equal(0, count)
+            Assert.Equal(0, stored)
         End Using
     End Sub
 
