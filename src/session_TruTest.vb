@@ -52,7 +52,6 @@ Partial Public Class session_TruTest
     ''' </summary>
     Public Function getSessionRecords(ByVal session_id As String, ByRef dst As dalritix.dsSession) As Integer Implements ISession.getSessionRecords
 
-        Dim strRec As String
         Dim intCount As Integer = 0
         Dim dt As dalritix.dsSession.SessionRecordDataTable
         Dim bytInByte As Byte
@@ -267,9 +266,7 @@ Partial Public Class session_TruTest
     Public Function listSessions(ByRef count As Integer) As dalritix.IO.Serial.Devices.Interfaces.struct_SessionObj() Implements ISession.listSessions
 
         Dim strRec As String
-        Dim intCount As Integer = 0
         Dim bytInByte As Byte
-        Dim strBuf As String
         Dim intId As Integer = 0
 
         ' Starts with one empty element, so the returned array is never empty; when no file is
