@@ -291,7 +291,6 @@ Partial Public Class session_TruTest
                         Dim eof As Boolean ' end of file flag
                         Dim blnReply As Boolean ' a byte came after the last {FL}
                         Dim objGroupCol As GroupCollection
-                        Dim intId2 As Integer
 
                         eof = False
                         If Not .isOpen Then .Open()
@@ -332,7 +331,7 @@ Partial Public Class session_TruTest
                                         If objRegEx.IsMatch(strRec) Then
                                             count += 1
                                             objGroupCol = objRegEx.Match(strRec).Groups
-                                            intId2 = objRegEx.GroupNumberFromName("SESSION_ID")
+                                            intId = objRegEx.GroupNumberFromName("SESSION_ID")
 
                                             ' Grows the array by one per file and keeps the
                                             ' earlier entries.
@@ -342,7 +341,7 @@ Partial Public Class session_TruTest
                                                 ' For the line "[3]", id is "3" and name is "File
                                                 ' [3]", because name keeps the whole trimmed line
                                                 ' including the brackets.
-                                                .id = objGroupCol(intId2).Captures(0).Value.ToString
+                                                .id = objGroupCol(intId).Captures(0).Value.ToString
                                                 .name = "File " & strRec
                                                 .num = count
                                             End With
@@ -365,12 +364,12 @@ Partial Public Class session_TruTest
                                 If objRegEx.IsMatch(strRec) Then
                                     count += 1
                                     objGroupCol = objRegEx.Match(strRec).Groups
-                                    intId2 = objRegEx.GroupNumberFromName("SESSION_ID")
+                                    intId = objRegEx.GroupNumberFromName("SESSION_ID")
 
                                     ReDim Preserve colSessions(count - 1)
 
                                     With colSessions(count - 1)
-                                        .id = objGroupCol(intId2).Captures(0).Value.ToString
+                                        .id = objGroupCol(intId).Captures(0).Value.ToString
                                         .name = "File " & strRec
                                         .num = count
                                     End With
