@@ -341,7 +341,7 @@ Partial Public Class session_TruTest
                                                 ' For the line "[3]", id is "3" and name is "File
                                                 ' [3]", because name keeps the whole trimmed line
                                                 ' including the brackets.
-                                                .id = objGroupCol(intId).Captures(0).Value.ToString
+                                                .id = objGroupCol(intId).Captures(0).Value
                                                 .name = "File " & strRec
                                                 .num = count
                                             End With
@@ -369,7 +369,7 @@ Partial Public Class session_TruTest
                                     ReDim Preserve colSessions(count - 1)
 
                                     With colSessions(count - 1)
-                                        .id = objGroupCol(intId).Captures(0).Value.ToString
+                                        .id = objGroupCol(intId).Captures(0).Value
                                         .name = "File " & strRec
                                         .num = count
                                     End With
